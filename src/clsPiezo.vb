@@ -833,6 +833,10 @@ Public Class clsPiezo
 
                             Me.m_Position = Val(result)
 
+                        ElseIf command.StartsWith(Me.Cmd.OpenLoopVoltage) Then
+
+                            Me.m_Voltage = Val(result)
+
                         ElseIf command.StartsWith(Me.Cmd.MicrocapSensorMapping) Then
 
                             ' The first space-separated token is skipped and the next two give the
