@@ -29,12 +29,21 @@ Public Module Device
     End Function
 
     ''' <summary>
+    ''' Attaches PIEZO_0 and fixes the culture that the command texts are written in.
+    ''' </summary>
+    Private Sub Attach()
+
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
+        Environment.SetEnvironmentVariable("FTDI_DEVICES", "PIEZO_0")
+
+    End Sub
+
+    ''' <summary>
     ''' A clsPiezo over USB on PIEZO_0, opened as frmMain_Load opens it.
     ''' </summary>
     Public Function OpenPiezo() As clsPiezo
 
-        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
-        Environment.SetEnvironmentVariable("FTDI_DEVICES", "PIEZO_0")
+        Attach()
 
         Dim piezo As New clsPiezo(PiezoType.USB, 0, 0, 0, 0, 0)
         piezo.Open_USB_Device_By_Description("PIEZO_0")
@@ -47,7 +56,7 @@ Public Module Device
     ''' </summary>
     Public Function ShowForm() As frmMain
 
-        OpenPiezo()
+        Attach()
 
         Dim form As New frmMain
         form.Show()
