@@ -875,7 +875,7 @@ Public Class clsPiezo
                             ' values, uses the first value. Otherwise the third value is used.
                             strArray = result.Split(" ")
 
-                            If Val(strArray(0)) = 0 AndAlso Val(strArray(1)) = 0 AndAlso Val(strArray(2)) = 0 Then
+                            If strArray.Length >= 3 AndAlso Val(strArray(0)) = 0 AndAlso Val(strArray(1)) = 0 AndAlso Val(strArray(2)) = 0 Then
                                 commandComplete = True
                                 Me.m_fAnalogAccuracy = -1
                             ElseIf Val(strArray(0)) = 4687.5 OrElse strArray.Length < 3 Then
@@ -1042,7 +1042,7 @@ Public Class clsPiezo
 
         Try
 
-            Dim cmd As String = Me.Cmd.MicrocapSensorMapping & " " & lowerLimit & " " & upperLimit
+            Dim cmd As String = Me.Cmd.MicrocapSensorMapping & " " & fullscaleDistance & " " & lowerLimit & " " & upperLimit
 
             m_Mutex.WaitOne()
 

@@ -19,11 +19,14 @@ Public Class frmMain
 
             If m_oPiezo.FT_Status = FT_STATUS.FT_OK Then
                 m_connected = True
+            Else
+                m_oPiezo.Close_Device()
             End If
         End If
         If Not m_connected Then
             MsgBox("Could not find a Garvodor piezo focus device attached to the system." + vbCrLf + "Please check that the device is connected, and the driver is installed," + vbCrLf + "before trying again.", MsgBoxStyle.Critical, "Garvodor Piezo Not Found")
             Application.Exit()
+            Exit Sub
         End If
 
         m_oPiezo.SetPiezoStepTriggerOff()

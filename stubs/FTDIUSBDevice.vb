@@ -186,13 +186,15 @@ Friend Class PiezoController
                 m_Voltage = Val(args(0))
             Case "Te"
                 If query Then Return Me.Number(m_FullScale) & " " & Me.Number(m_Lower) & " " & Me.Number(m_Upper)
-                If args.Length > 2 Then
+                If args.Length > 2 AndAlso args(2) = "auto" Then
                     ' "Te fullscale range auto" keeps the lower limit.
                     m_FullScale = Val(args(0))
                     m_Upper = m_Lower + Val(args(1))
-                Else
-                    m_Lower = Val(args(0))
-                    m_Upper = Val(args(1))
+                ElseIf args.Length > 2 Then
+                    ' "Te fullscale lower upper".
+                    m_FullScale = Val(args(0))
+                    m_Lower = Val(args(1))
+                    m_Upper = Val(args(2))
                 End If
             Case "V?"
                 Return "Piezo controller stand-in 1.0"

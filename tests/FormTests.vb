@@ -21,6 +21,30 @@ Public Class FormTests
     End Sub
 
     <Fact>
+    Public Sub MissingDeviceShowsTheBoxAndStopsLoading()
+
+        Dim boxes As New List(Of String)
+        Dim closer As New Timer With {.Interval = 200}
+        AddHandler closer.Tick, Sub()
+                                    For Each box As Form In Application.OpenForms.OfType(Of Form)().Where(Function(f) f.Text = "Garvodor Piezo Not Found").ToList()
+                                        boxes.Add(box.Text)
+                                        box.Close()
+                                    Next
+                                End Sub
+
+        Environment.SetEnvironmentVariable("FTDI_DEVICES", "")
+        Dim form As New frmMain
+        Dim label As Control = form.Controls("lblMaxPosition")
+        closer.Start()
+        form.Show()
+        closer.Dispose()
+
+        Assert.Single(boxes)
+        Assert.Equal("1000 µm", label.Text)
+
+    End Sub
+
+    <Fact>
     Public Sub TimerShowsThePositionWithoutSendingIt()
 
         Dim form As frmMain = ShowForm()

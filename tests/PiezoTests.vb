@@ -45,7 +45,7 @@ Public Class PiezoTests
         Dim minVoltage, maxVoltage, maxPosition As Double
 
         Try
-            piezo.SetMicrocapSensorMapping(200, 25, 125)
+            Assert.Equal({"Te 200 25 125"}, Sent(Sub() piezo.SetMicrocapSensorMapping(200, 25, 125)))
             piezo.GetMicrocapSensorMapping(minVoltage, maxVoltage, maxPosition)
             Assert.Equal({1.0, 5.0, 100.0}, {minVoltage, maxVoltage, maxPosition})
 
