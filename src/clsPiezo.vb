@@ -259,14 +259,13 @@ Public Class clsPiezo
     End Sub
 
     Public Sub ReturnControlToSwitches(ByVal mode As Boolean)
-        Dim SwitchMode As Boolean = True
         Try
 
             Dim cmd As String = String.Empty
 
             If mode = False Then
                 cmd = Me.Cmd.ReturnControlToSwitches & " 0"
-            ElseIf mode = SwitchMode Then
+            ElseIf mode = True Then
 
             End If
 
@@ -667,7 +666,7 @@ Public Class clsPiezo
                 'Flush the existing queue
                 While m_SerialSession.BytesToRead > 0
 
-                    Dim trash As String = m_SerialSession.ReadExisting()
+                    m_SerialSession.ReadExisting()
                     Thread.Sleep(5)
 
                 End While
