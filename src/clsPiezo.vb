@@ -622,7 +622,7 @@ Public Class clsPiezo
 
             Dim commandComplete As Boolean = False
             Dim index As Integer
-            Dim quadStatus, bytesRead As Integer
+            Dim bytesReceived, bytesRead As Integer
             Dim tStart, timeOut As Double
             Dim tryResponse As Boolean
             Dim outBuffer() As Byte
@@ -768,9 +768,9 @@ Public Class clsPiezo
 
                         If bytesReturned > 0 Then
 
-                            quadStatus = Me.Read_Data_Bytes(bytesReturned)
+                            bytesReceived = Me.Read_Data_Bytes(bytesReturned)
 
-                            For j As Integer = 0 To quadStatus - 1
+                            For j As Integer = 0 To bytesReceived - 1
 
                                 result &= Chr(FT_In_Buffer(j))
 
