@@ -83,7 +83,7 @@ Public Class clsPiezo
 #Region "Methods"
 
     Public Function Close_Device() As Integer
-        If m_CommunicationMethod = 1 Then
+        If m_CommunicationMethod = PiezoType.USB Then
             Me.Close_USB_Device()
         ElseIf m_CommunicationMethod = 0 Then
             Me.m_SerialSession.Close()
@@ -433,11 +433,10 @@ Public Class clsPiezo
 
             Select Case modeSelect
                 Case 0
-                    ' These literals match Cmd.ClosedLoopAbsolutePosition and Cmd.OpenLoopVoltage.
                     ' Any other modeSelect sends an empty command, which is only the terminator.
-                    cmd = "Pt " & data
+                    cmd = Me.Cmd.ClosedLoopAbsolutePosition & " " & data
                 Case 1
-                    cmd = "Pu " & data
+                    cmd = Me.Cmd.OpenLoopVoltage & " " & data
             End Select
 
             m_Mutex.WaitOne()
@@ -466,7 +465,7 @@ Public Class clsPiezo
 
             Select Case modeSelect
                 Case 0
-                    cmd = "Rb " & data
+                    cmd = Me.Cmd.ClosedLoopRelativePosition & " " & data
                 Case 1
 
             End Select
@@ -634,7 +633,7 @@ Public Class clsPiezo
             Dim pos2, k As Integer
             Dim vMinStr, vMaxStr, sTemp As String
 
-            If m_CommunicationMethod = 1 Then
+            If m_CommunicationMethod = PiezoType.USB Then
 
                 ' One byte longer than the command, and the last byte is a NUL terminator. For
                 ' example "Pt" becomes {80, 116, 0}.
@@ -687,7 +686,7 @@ Public Class clsPiezo
                 tryResponse = False
                 tStart = PVStopWatch.Now()
 
-                If m_CommunicationMethod = 1 Then
+                If m_CommunicationMethod = PiezoType.USB Then
 
                     outBuffer = {Asc("P"), Asc("t"), 0}
                     FT_Out_Buffer = outBuffer
@@ -762,7 +761,7 @@ Public Class clsPiezo
 
                 Do Until commandComplete = True
 
-                    If m_CommunicationMethod = 1 Then
+                    If m_CommunicationMethod = PiezoType.USB Then
 
                         bytesReturned = Me.Get_USB_Device_Queue_Status()
 
