@@ -351,7 +351,7 @@ Public Class clsPiezo
 
             Dim cmd As String = String.Empty
 
-            cmd = Me.Cmd.ReturnControlToSwitches & " " & "7"
+            cmd = Me.Cmd.ReturnControlToSwitches & " 7"
 
             m_Mutex.WaitOne()
 
@@ -1060,7 +1060,7 @@ Public Class clsPiezo
 
         Try
 
-            Dim cmd As String = Me.Cmd.MicrocapSensorMapping & " " & fullscaleDistance & " " & range & " " & "auto"
+            Dim cmd As String = Me.Cmd.MicrocapSensorMapping & " " & fullscaleDistance & " " & range & " auto"
 
             m_Mutex.WaitOne()
 
@@ -1350,7 +1350,7 @@ Public Class clsPiezo
 
             ' The waveform text is appended after the index unchanged, so it must already be in
             ' the controller's field format.
-            Dim cmd As String = Me.Cmd.UploadAnalogWaveform & " " & "0 " & waveform
+            Dim cmd As String = Me.Cmd.UploadAnalogWaveform & " 0 " & waveform
 
             m_Mutex.WaitOne()
 
@@ -1370,7 +1370,7 @@ Public Class clsPiezo
 
         Try
 
-            Dim cmd As String = Me.Cmd.UploadAnalogWaveform & " " & "1 " & waveform
+            Dim cmd As String = Me.Cmd.UploadAnalogWaveform & " 1 " & waveform
 
             m_Mutex.WaitOne()
 
